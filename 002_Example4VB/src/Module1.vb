@@ -47,7 +47,7 @@ Module Module1
             dmm.Voltage.DCVoltage.AutoZero = Agilent34410AutoZeroEnum.Agilent34410AutoZeroEnum_ONCE
             ' A very small NPLC keeps each reading short so the 2000-sample buffer fills quickly.
             dmm.Voltage.DCVoltage.NPLC = 0.001
-            dmm.Trigger.TriggerSource = Agilent34410TriggerSourceEnum.Agilent34410TriggerSourceEnum_IMMEDIATE
+            dmm.Trigger.TriggerSource = Agilent34410TriggerSourceEnum.Agilent34410TriggerSourceEnum_INTERNAL
             dmm.Trigger.TriggerCount = 1
             ' The trigger fires at 0.8 V on a rising edge, so the printed readings should cross
             ' that level near the trigger index.
@@ -59,9 +59,9 @@ Module Module1
             'Set up the pre-trigger function
             '2000 readings, with 1000 readings acquired before the trigger
             '(number of readings before trigger should be between 0 and num_samples-1). 
-            'if pre is 0, trigger occurs upon receipt of Init and Fetch is necessary
-            'to get readings. If pre > 0, trigger occurs immediately (as does first
-            'reading in buffer) after Init command.
+            'if pre is 0, the trigger is armed upon receipt of Init and Fetch is necessary
+            'to get readings. If pre > 0, the first reading in buffer is taken immediately
+            'after Init command, and the trigger waits for the level.
             dmm.Trigger.SampleCount = 2000        'number of samples per trigger
             ' PreTriggerCount must lie between 0 and SampleCount-1; 1000 of 2000 places the
             ' trigger point mid-buffer.

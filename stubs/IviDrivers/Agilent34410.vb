@@ -22,6 +22,7 @@ Namespace Agilent.Agilent34410.Interop
         Agilent34410TriggerSourceEnum_IMMEDIATE = 0
         Agilent34410TriggerSourceEXT = 1
         Agilent34410TriggerSourceExternal = 1
+        Agilent34410TriggerSourceEnum_INTERNAL = 2
     End Enum
 
     Public Enum Agilent34410TriggerSlopeEnum
@@ -291,12 +292,14 @@ Namespace Agilent.Agilent34410.Interop
         End Sub
 
         ' DC voltage: each trigger's samples cross TriggerLevel in the slope's direction at index
-        ' PreTriggerCount. Resistance: a distinct value for each reading of a scan.
+        ' PreTriggerCount, except that an immediate trigger fires with the first reading, before
+        ' the crossing. Resistance: a distinct value for each reading of a scan.
         Private Function Reading(n As Integer) As Double
             Select Case MeasurementFunction
                 Case DCVoltageFunction
                     Dim direction = If(TriggerSlope = Agilent34410TriggerSlopeEnum.Agilent34410TriggerSlopeEnumPositive, 1, -1)
-                    Return TriggerLevel + direction * VoltageStep * (n Mod SampleCount - mPreTriggerCount + 0.5)
+                    Dim crossing = If(TriggerSource = Agilent34410TriggerSourceEnum.Agilent34410TriggerSourceEnum_IMMEDIATE, SampleCount, mPreTriggerCount)
+                    Return TriggerLevel + direction * VoltageStep * (n Mod SampleCount - crossing + 0.5)
                 Case ResistanceFunction
                     Return 100 * (n + 1) + LeadResistance
                 Case Else
