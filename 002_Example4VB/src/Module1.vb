@@ -10,7 +10,7 @@ Module Module1
 
     Sub Main()
         Dim dmm As New Agilent34410Class()
-        Dim IDVar As String
+        Dim initOptions As String
         Dim data() As Double
         ' preTrigAmt ends up as the index of the first post-trigger reading, while
         ' firstPostTrigIndex ends up as the first pre-trigger index printed.
@@ -22,12 +22,12 @@ Module Module1
         Try
             'Initialize the driver
             'Initialize(VisaAddr, IdQuery, Reset, OptionsString)
-            IDVar = "Cache=true, InterchangeCheck=false, QueryInstrStatus=false, " _
+            initOptions = "Cache=true, InterchangeCheck=false, QueryInstrStatus=false, " _
              & "RangeCheck=true, RecordCoercions=false, Simulate=true, " _
              & "DriverSetup= Model=34411A"
             ' The options string requests simulation with range checking on; the False and True
             ' arguments skip the identity query and reset the instrument.
-            dmm.Initialize("TCPIP0::203.0.113.10::inst0::INSTR", False, True, IDVar)
+            dmm.Initialize("TCPIP0::203.0.113.10::inst0::INSTR", False, True, initOptions)
 
             ' clear the status system
             dmm.Status.Clear()
