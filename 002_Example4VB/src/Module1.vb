@@ -12,9 +12,9 @@ Module Module1
         Dim dmm As New Agilent34410Class()
         Dim initOptions As String
         Dim data() As Double
-        ' preTrigAmt ends up as the index of the first post-trigger reading, while
-        ' firstPostTrigIndex ends up as the first pre-trigger index printed.
-        Dim count, upper, preTrigAmt, firstPostTrigIndex, index As Int32
+        ' preTrigAmt is also the index of the first post-trigger reading, and startIndex is
+        ' the first pre-trigger index printed.
+        Dim count, upper, preTrigAmt, startIndex, index As Int32
 
         'Example 4 - Logging multiple readings while using a Pre-Trigger delay
 
@@ -101,17 +101,17 @@ Module Module1
                 ' With 2000 readings, upper is 1999 and preTrigAmt is 1000, because indices 0 to
                 ' 999 hold the pre-trigger readings and index 1000 is the first post-trigger one.
                 preTrigAmt = upper - 999
-                ' With preTrigAmt 1000, firstPostTrigIndex becomes 990, so indices 990 to 999
+                ' With preTrigAmt 1000, startIndex becomes 990, so indices 990 to 999
                 ' print; fewer than ten pre-trigger indices start at 0 instead.
                 If preTrigAmt > 9 Then
-                    firstPostTrigIndex = preTrigAmt - 10
+                    startIndex = preTrigAmt - 10
                 Else
-                    firstPostTrigIndex = 0
+                    startIndex = 0
                 End If
 
                 'Just print the last few pre-trigger readings, and the first 10 post trigger readings
                 Console.WriteLine(Chr(10) + "----Last few pre-trigger readings follow:")
-                For index = firstPostTrigIndex To preTrigAmt - 1
+                For index = startIndex To preTrigAmt - 1
                     Console.WriteLine("Array index: {0} = {1}", index, data(index))
                 Next
 
