@@ -28,20 +28,11 @@ public class App
 			instr.Initialize("TCPIP0::dmm-host.example::inst0::INSTR", false, true, instrConfig + "," + driverSetup);
 			System.Console.WriteLine("  Driver Initialized");
 
-			String instrRevision = instr.Identity.Revision;
-			Console.WriteLine("Revision:    {0}", instrRevision);
-
-			String instrVendor = instr.Identity.Vendor;
-			Console.WriteLine("Vendor:      {0}", instrVendor);
-
-			String instrDesc = instr.Identity.Description;
-			Console.WriteLine("Description: {0}", instrDesc);
-
-			String instrModel = instr.Identity.InstrumentModel;
-			Console.WriteLine("Model:       {0}", instrModel);
-
-			String instrFW = instr.Identity.InstrumentFirmwareRevision;
-			Console.WriteLine("FirmwareRev: {0}\n", instrFW);
+			Console.WriteLine("Revision:    {0}", instr.Identity.Revision);
+			Console.WriteLine("Vendor:      {0}", instr.Identity.Vendor);
+			Console.WriteLine("Description: {0}", instr.Identity.Description);
+			Console.WriteLine("Model:       {0}", instr.Identity.InstrumentModel);
+			Console.WriteLine("FirmwareRev: {0}\n", instr.Identity.InstrumentFirmwareRevision);
 
 
 			// Configure Meter
