@@ -62,10 +62,10 @@ public class App
 			instr.Measurement.Initiate();
 
 			if (!instr.DriverOperation.Simulate){
-				int gotOne=0;
+				int readingCount=0;
 			    // Spins until the instrument reports at least 1000 stored readings.
-			    while (gotOne<1000){
-			     	gotOne=instr.Measurement.ReadingCount[Agilent34410MemoryTypeEnum.Agilent34410MemoryTypeMinimum];
+			    while (readingCount<1000){
+			     	readingCount=instr.Measurement.ReadingCount[Agilent34410MemoryTypeEnum.Agilent34410MemoryTypeMinimum];
 			    }
 
 			    Double[] measurements = instr.Measurement.Fetch();
